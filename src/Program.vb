@@ -151,13 +151,13 @@ Module Program
                 Else
                     ' Any argument that is not a recognised switch grows NewArgs by one and is
                     ' kept as a file name candidate. The Greek switches are not matched in this
-                    ' chain, so they land here too.
+                    ' chain, so they land here too, and a Greek switch alone means no file name.
                     ReDim Preserve NewArgs(NewArgs.Length)
                     NewArgs(NewArgs.Length - 1) = args(n)
             End If
         Next
 
-        If NewArgs.Length = 0 Then
+        If NewArgs.Length = 0 Or NewArgs.Length = 1 And Language <> "English" Then
             If Language = "Greek" Then
                 Console.WriteLine("Η εντολή θα πρέπει να συμπεριλαμβάνει ένα όνομα αρχείου .tap.")
                 Exit Sub
