@@ -2,8 +2,13 @@
 ' writes into a folder of its own. The program keeps its switches in module-level flags and /H ends
 ' the process, so Main is never called in the test process itself.
 Public Class ProgramTests
+    Implements IDisposable
 
     Private ReadOnly Folder As String = Directory.CreateTempSubdirectory("tap").FullName
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(Folder, True)
+    End Sub
 
     ''' <summary>
     ''' A bytes header body: flag 0, type, the ten name bytes "game" and the data length word,
