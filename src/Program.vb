@@ -34,8 +34,8 @@ Module Program
     Public DataBlockDataType As Integer
     ''' <summary>
     ''' Block kind codes used by CheckDataBlock: 1 to 4 are header blocks for program, numeric
-    ''' array, character array and bytes; 5 is a block with a non-zero flag byte; 6 is a block
-    ''' shorter than two bytes with no checksum.
+    ''' array, character array and bytes; 5 is a block with a non-zero flag byte or a length other
+    ''' than 19; 6 is a block shorter than two bytes with no checksum.
     ''' </summary>
     Public DataBlockType As Integer
     Public DontUpdateFlag As Boolean = False
@@ -284,8 +284,8 @@ Module Program
     ''' two-byte little-endian length followed by that many bytes: a flag byte, the body and a
     ''' closing checksum that is the XOR of the flag and body bytes. For each block it records a
     ''' description in TapInformation and writes the recomputed checksum into NewBytes on mismatch.
-    ''' It stops early and leaves IsTapValid False when a header's type byte is above 3. At the end
-    ''' it optionally prints the report and saves the file.
+    ''' It stops early and leaves IsTapValid False when a header's type byte is above 3 or a block
+    ''' runs past the end of the file. At the end it optionally prints the report and saves the file.
     ''' </summary>
     Public Sub CheckDataBlock(Optional ShowInformation As Boolean = False, Optional DoUpdate As Boolean = False)
 
@@ -310,9 +310,12 @@ Module Program
             NumberOfDataBlocks += 1
             DataBlockStartPosition = CurrentPosition
             DataBlockSizeString = ""
-            ' Low byte first. For example, the bytes 13 00 give 0 * 256 + 19 = 19.
+            ' Low byte first. For example, the bytes 13 00 give 0 * 256 + 19 = 19. A length word or
+            ' a block cut off by the end of the file makes the file invalid.
+            If CurrentPosition + 2 > AllBytes.Length Then IsTapValid = False : Exit While
             DataBlockLength = AllBytes(CurrentPosition + 1) * 256 + AllBytes(CurrentPosition)
             CurrentPosition += 2
+            If CurrentPosition + DataBlockLength > AllBytes.Length Then IsTapValid = False : Exit While
             ' Keeps the previous block's kind so that a following data block can be labelled by
             ' the header before it.
             DataBlockType1 = DataBlockType
@@ -328,7 +331,7 @@ Module Program
                 BlockStart = CurrentPosition
                 CurrentPosition += 1
 
-                If DataBlockFlagByte <> 0 Then
+                If DataBlockFlagByte <> 0 Or DataBlockLength <> 19 Then
                     DataBlockType = 5
                     ' After the flag, the checksum lies DataBlockLength - 2 bytes further on. For
                     ' example, the bytes 03 00 FF 01 FE at offset 0 give a length of 3, a flag at
@@ -354,7 +357,7 @@ Module Program
                         Case Else : IsTapValid = False : Exit While
                     End Select
                     ' Ten bytes after the type byte are read as the name. If a byte can't be read,
-                    ' for example past the end of the file, any exception gives a space instead.
+                    ' any exception gives a space instead.
                     For i = 0 To 9
                         Try
                             DataBlockSizeString += Chr(AllBytes(CurrentPosition + i))
@@ -373,7 +376,7 @@ Module Program
                     ChecksumByteValue = AllBytes(CurrentPosition)
                     ChecksumByteOffsetString = DecToHex(CurrentPosition)
                     CurrentPosition += 1
-                    ' Header positions follow the fixed layout and not the length word. The
+                    ' Header positions follow the fixed layout, which the length 19 matches. The
                     ' checksum is at BlockStart + 18, so BlockLength is 18: flag, type, ten name
                     ' bytes, two length bytes and four more bytes.
                     BlockLength = CurrentPosition - BlockStart - 1

@@ -101,6 +101,12 @@ Public Class ProgramTests
         WriteBrokenTap()
         Assert.Contains("File updated.", Run("/O game.tap"))
         Assert.Equal(GoodTap, TapBytes("game.tap"))
+        ' A block with flag 0 that is not 19 bytes long is custom data, checked by its length.
+        Dim Custom = Block(New Byte() {0, 1, 2, 3})
+        Custom(Custom.Length - 1) = 64
+        File.WriteAllBytes(Path.Combine(Folder, "custom.tap"), Custom.Concat(GoodTap).ToArray())
+        Run("/O custom.tap")
+        Assert.Equal(Block(New Byte() {0, 1, 2, 3}).Concat(GoodTap), TapBytes("custom.tap"))
     End Sub
 
     <Fact>
@@ -137,6 +143,11 @@ Public Class ProgramTests
         Assert.Contains("Tap file is empty.", Run("empty.tap"))
         File.WriteAllBytes(Path.Combine(Folder, "type4.tap"), Block(Header(4, 4)))
         Assert.Contains("Tap file is not valid.", Run("/O type4.tap"))
+        ' A cut off last block, or a lone byte where a length word should be, is not valid either.
+        File.WriteAllBytes(Path.Combine(Folder, "cut.tap"), GoodTap.Take(GoodTap.Length - 1).ToArray())
+        Assert.Contains("Tap file is not valid.", Run("/O cut.tap"))
+        File.WriteAllBytes(Path.Combine(Folder, "odd.tap"), GoodTap.Concat({CByte(5)}).ToArray())
+        Assert.Contains("Tap file is not valid.", Run("/O odd.tap"))
         Dim Broken = WriteBrokenTap()
         Assert.Contains("Too many arguments, you must pass one .tap file.", Run("game.tap other.tap"))
         File.SetAttributes(Path.Combine(Folder, "game.tap"), FileAttributes.ReadOnly)
