@@ -573,8 +573,8 @@ Module Program
         If DoUpdate Then
             If UpdateFlag Then
                 ' With /B, any old .bak is deleted and the original is renamed to the same name
-                ' plus ".bak" in its own folder. Failures in both steps are ignored. /B also skips
-                ' the overwrite prompt.
+                ' plus ".bak" in its own folder. A failed delete is ignored, but a failed rename
+                ' leaves the file unwritten, with an error. /B also skips the overwrite prompt.
                 If BackupFlag Then
                     Try
                         FileIO.FileSystem.DeleteFile(DataBlock & ".bak")
@@ -583,14 +583,21 @@ Module Program
                     Try
                         FileIO.FileSystem.RenameFile(DataBlock, IO.Path.GetFileName(DataBlock) & ".bak")
                     Catch ex As Exception
+                        UpdateFlag = False
+                        If Language = "Greek" Then
+                            Console.WriteLine("Σφάλμα: Δεν ήταν δυνατή η εγγραφή του αρχείου " & DataBlock & ".bak!")
+                        Else
+                            Console.WriteLine("Error: File " & DataBlock & ".bak could not be written!")
+                        End If
+                        Exit Sub
                     End Try
                 Else
-                    ' Without /B, /O deletes the file with no prompt. Otherwise the user is asked
-                    ' first, and answering N clears UpdateFlag and leaves without writing, so Main
-                    ' prints no update message.
+                    ' Without /B, /O sets the file aside as xxx.tap.tmp with no prompt. Otherwise the
+                    ' user is asked first, and answering N clears UpdateFlag and leaves without
+                    ' writing, so Main prints no update message.
                     If OverwriteFlag Then
                         Try
-                            FileIO.FileSystem.DeleteFile(DataBlock)
+                            FileIO.FileSystem.MoveFile(DataBlock, DataBlock & ".tmp", True)
                         Catch ex As Exception
                         End Try
                     Else
@@ -601,7 +608,7 @@ Module Program
                         End If
                         If AskForConfirmation(TempTapInformation) Then
                             Try
-                                FileIO.FileSystem.DeleteFile(DataBlock)
+                                FileIO.FileSystem.MoveFile(DataBlock, DataBlock & ".tmp", True)
                             Catch ex As Exception
                             End Try
                         Else
@@ -611,11 +618,14 @@ Module Program
                     End If
                 End If
                 Try
-                    ' Append False makes this replace any file that still exists. A failure clears
-                    ' UpdateFlag so that Main does not report an update.
+                    ' Append False makes this replace any file that still exists. The file set aside
+                    ' above is deleted once the write succeeds and put back if it fails. A failure
+                    ' also clears UpdateFlag so that Main does not report an update.
                     FileIO.FileSystem.WriteAllBytes(DataBlock, NewBytes, False)
+                    If Not BackupFlag And FileIO.FileSystem.FileExists(DataBlock & ".tmp") Then FileIO.FileSystem.DeleteFile(DataBlock & ".tmp")
                 Catch ex As Exception
                     UpdateFlag = False
+                    If Not BackupFlag And FileIO.FileSystem.FileExists(DataBlock & ".tmp") Then FileIO.FileSystem.MoveFile(DataBlock & ".tmp", DataBlock, True)
                     If Language = "Greek" Then
                         Console.WriteLine("Σφάλμα: Δεν ήταν δυνατή η εγγραφή του αρχείου " & DataBlock & "!")
                     Else

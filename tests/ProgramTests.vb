@@ -50,10 +50,11 @@ Public Class ProgramTests
 
     ''' <summary>
     ''' Runs the program in the test's folder and returns what it printed. A key is typed under
-    ''' script, which gives the confirmation prompt the terminal that Console.ReadKey needs.
+    ''' script, which gives the confirmation prompt the terminal that Console.ReadKey needs. Prefix
+    ''' is shell text put before the command, such as a limit on the size of written files.
     ''' </summary>
-    Private Function Run(Arguments As String, Optional Key As String = "") As String
-        Dim Command = "dotnet " & Path.Combine(AppContext.BaseDirectory, "UpdateTapChecksums.dll") & " " & Arguments
+    Private Function Run(Arguments As String, Optional Key As String = "", Optional Prefix As String = "") As String
+        Dim Command = Prefix & "dotnet " & Path.Combine(AppContext.BaseDirectory, "UpdateTapChecksums.dll") & " " & Arguments
         Dim StartInfo = New ProcessStartInfo(If(Key = "", "bash", "script"), If(Key = "", {"-c", Command}, {"-qec", Command, "/dev/null"})) With {
             .WorkingDirectory = Folder, .RedirectStandardInput = True, .RedirectStandardOutput = True}
         Using Child = Process.Start(StartInfo)
@@ -107,6 +108,12 @@ Public Class ProgramTests
         File.WriteAllBytes(Path.Combine(Folder, "custom.tap"), Custom.Concat(GoodTap).ToArray())
         Run("/O custom.tap")
         Assert.Equal(Block(New Byte() {0, 1, 2, 3}).Concat(GoodTap), TapBytes("custom.tap"))
+        ' A write that fails part way, here at a 1 KB file size limit, leaves the original file.
+        Dim Big = Block(Enumerable.Repeat(CByte(255), 3001).ToArray())
+        Big(Big.Length - 1) = 0
+        File.WriteAllBytes(Path.Combine(Folder, "big.tap"), Big)
+        Assert.Contains("Error: File big.tap could not be written!", Run("/O big.tap", , "trap '' XFSZ; ulimit -f 1; DOTNET_EnableWriteXorExecute=0 "))
+        Assert.Equal(Big, TapBytes("big.tap"))
     End Sub
 
     <Fact>
