@@ -19,10 +19,10 @@ Module Program
     Public NumberOfDataBlocks As Integer = 0
     Public DataBlockNumber As Integer = 0
     ''' <summary>
-    ''' Holds the path of the TAP file being processed, not block content. After Main resolves it,
-    ''' the same value is used for reading, backup, deletion and writing.
+    ''' Holds the path of the TAP file being processed. After Main resolves it, the same value is
+    ''' used for reading, backup and writing.
     ''' </summary>
-    Public DataBlock As String
+    Public TapFileName As String
     ''' <summary>
     ''' Holds the whole file as read. NewBytes is assigned the same array reference, so a checksum
     ''' written through NewBytes also changes AllBytes.
@@ -166,23 +166,23 @@ Module Program
                 Exit Sub
             End If
         ElseIf NewArgs.Length = 1 Or NewArgs.Length = 2 And Language <> "English" Then
-            DataBlock = NewArgs(0)
+            TapFileName = NewArgs(0)
             ' If the Greek switch is the first leftover, the file name is the second one.
-            If LCase(DataBlock) = "-el" Or LCase(DataBlock) = "/el" Or LCase(DataBlock) = "-ελ" Or LCase(DataBlock) = "/ελ" Or LCase(DataBlock) = "-έλ" Or LCase(DataBlock) = "/έλ" Or LCase(DataBlock) = "-greek" Or LCase(DataBlock) = "/greek" Then DataBlock = NewArgs(1)
+            If LCase(TapFileName) = "-el" Or LCase(TapFileName) = "/el" Or LCase(TapFileName) = "-ελ" Or LCase(TapFileName) = "/ελ" Or LCase(TapFileName) = "-έλ" Or LCase(TapFileName) = "/έλ" Or LCase(TapFileName) = "-greek" Or LCase(TapFileName) = "/greek" Then TapFileName = NewArgs(1)
             ' The .tap extension is added only when the name as typed does not exist and does not
             ' already end in .tap, in any case. For example, "game" becomes "game.tap", while
             ' "GAME.TAP" is kept unchanged.
-            If Not FileIO.FileSystem.FileExists(DataBlock) Then
-                If Len(DataBlock) < 4 Then
-                    DataBlock += ".tap"
-                ElseIf LCase(Mid(DataBlock, Len(DataBlock) - 3)) <> ".tap" Then
-                    DataBlock += ".tap"
+            If Not FileIO.FileSystem.FileExists(TapFileName) Then
+                If Len(TapFileName) < 4 Then
+                    TapFileName += ".tap"
+                ElseIf LCase(Mid(TapFileName, Len(TapFileName) - 3)) <> ".tap" Then
+                    TapFileName += ".tap"
                 End If
             End If
-            If FileIO.FileSystem.FileExists(DataBlock) Then
+            If FileIO.FileSystem.FileExists(TapFileName) Then
                 ' A read-only file is refused unless /D is given, because the later write would
                 ' fail.
-                If FileIO.FileSystem.GetFileInfo(DataBlock).IsReadOnly And Not DontUpdateFlag Then
+                If FileIO.FileSystem.GetFileInfo(TapFileName).IsReadOnly And Not DontUpdateFlag Then
                     If Language = "Greek" Then
                         Console.WriteLine("Το αρχείο tap είναι μόνο για ανάγνωση. Εάν θέλετε μόνο να δείτε πληροφορίες γι αυτό και να μην το ενημερώσετε, μπορείτε να χρησιμοποιήσετε το όρισμα /d.")
                         Exit Sub
@@ -191,7 +191,7 @@ Module Program
                         Exit Sub
                     End If
                 End If
-                AllBytes = FileIO.FileSystem.ReadAllBytes(DataBlock)
+                AllBytes = FileIO.FileSystem.ReadAllBytes(TapFileName)
                 If AllBytes.Length = 0 Then
                     If Language = "Greek" Then
                         Console.WriteLine("Το αρχείο tap είναι κενό.")
@@ -577,17 +577,17 @@ Module Program
                 ' leaves the file unwritten, with an error. /B also skips the overwrite prompt.
                 If BackupFlag Then
                     Try
-                        FileIO.FileSystem.DeleteFile(DataBlock & ".bak")
+                        FileIO.FileSystem.DeleteFile(TapFileName & ".bak")
                     Catch ex As Exception
                     End Try
                     Try
-                        FileIO.FileSystem.RenameFile(DataBlock, IO.Path.GetFileName(DataBlock) & ".bak")
+                        FileIO.FileSystem.RenameFile(TapFileName, IO.Path.GetFileName(TapFileName) & ".bak")
                     Catch ex As Exception
                         UpdateFlag = False
                         If Language = "Greek" Then
-                            Console.WriteLine("Σφάλμα: Δεν ήταν δυνατή η εγγραφή του αρχείου " & DataBlock & ".bak!")
+                            Console.WriteLine("Σφάλμα: Δεν ήταν δυνατή η εγγραφή του αρχείου " & TapFileName & ".bak!")
                         Else
-                            Console.WriteLine("Error: File " & DataBlock & ".bak could not be written!")
+                            Console.WriteLine("Error: File " & TapFileName & ".bak could not be written!")
                         End If
                         Exit Sub
                     End Try
@@ -597,18 +597,18 @@ Module Program
                     ' writing, so Main prints no update message.
                     If OverwriteFlag Then
                         Try
-                            FileIO.FileSystem.MoveFile(DataBlock, DataBlock & ".tmp", True)
+                            FileIO.FileSystem.MoveFile(TapFileName, TapFileName & ".tmp", True)
                         Catch ex As Exception
                         End Try
                     Else
                         If Language = "Greek" Then
-                            TempTapInformation = "Είστε βέβαιοι ότι θέλετε να αντικαταστήσετε το αρχείο " & DataBlock & " [Y/N];"
+                            TempTapInformation = "Είστε βέβαιοι ότι θέλετε να αντικαταστήσετε το αρχείο " & TapFileName & " [Y/N];"
                         Else
-                            TempTapInformation = "Are you sure you want to overwrite file " & DataBlock & " [Y/N]?"
+                            TempTapInformation = "Are you sure you want to overwrite file " & TapFileName & " [Y/N]?"
                         End If
                         If AskForConfirmation(TempTapInformation) Then
                             Try
-                                FileIO.FileSystem.MoveFile(DataBlock, DataBlock & ".tmp", True)
+                                FileIO.FileSystem.MoveFile(TapFileName, TapFileName & ".tmp", True)
                             Catch ex As Exception
                             End Try
                         Else
@@ -621,15 +621,15 @@ Module Program
                     ' Append False makes this replace any file that still exists. The file set aside
                     ' above is deleted once the write succeeds and put back if it fails. A failure
                     ' also clears UpdateFlag so that Main does not report an update.
-                    FileIO.FileSystem.WriteAllBytes(DataBlock, NewBytes, False)
-                    If Not BackupFlag And FileIO.FileSystem.FileExists(DataBlock & ".tmp") Then FileIO.FileSystem.DeleteFile(DataBlock & ".tmp")
+                    FileIO.FileSystem.WriteAllBytes(TapFileName, NewBytes, False)
+                    If Not BackupFlag And FileIO.FileSystem.FileExists(TapFileName & ".tmp") Then FileIO.FileSystem.DeleteFile(TapFileName & ".tmp")
                 Catch ex As Exception
                     UpdateFlag = False
-                    If Not BackupFlag And FileIO.FileSystem.FileExists(DataBlock & ".tmp") Then FileIO.FileSystem.MoveFile(DataBlock & ".tmp", DataBlock, True)
+                    If Not BackupFlag And FileIO.FileSystem.FileExists(TapFileName & ".tmp") Then FileIO.FileSystem.MoveFile(TapFileName & ".tmp", TapFileName, True)
                     If Language = "Greek" Then
-                        Console.WriteLine("Σφάλμα: Δεν ήταν δυνατή η εγγραφή του αρχείου " & DataBlock & "!")
+                        Console.WriteLine("Σφάλμα: Δεν ήταν δυνατή η εγγραφή του αρχείου " & TapFileName & "!")
                     Else
-                        Console.WriteLine("Error: File " & DataBlock & " could not be written!")
+                        Console.WriteLine("Error: File " & TapFileName & " could not be written!")
                     End If
                 End Try
             End If
