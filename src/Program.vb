@@ -293,7 +293,7 @@ Module Program
         Dim DataLength As Integer = 0
         Dim ChecksumValue As Integer
         Dim DataBlockStartPosition As Integer
-        Dim TempTapInformation, DataBlockSizeString, ChecksumByteOffsetString As String
+        Dim TempTapInformation, DataBlockNameString, ChecksumByteOffsetString As String
         Dim DataBlockType1 As Integer
         ' The previous pass's report is kept so that the display at the end can show it instead of
         ' this pass's text.
@@ -309,7 +309,7 @@ Module Program
             IsTapValid = True
             NumberOfDataBlocks += 1
             DataBlockStartPosition = CurrentPosition
-            DataBlockSizeString = ""
+            DataBlockNameString = ""
             ' Low byte first. For example, the bytes 13 00 give 0 * 256 + 19 = 19. A length word or
             ' a block cut off by the end of the file makes the file invalid.
             If CurrentPosition + 2 > AllBytes.Length Then IsTapValid = False : Exit While
@@ -360,9 +360,9 @@ Module Program
                     ' any exception gives a space instead.
                     For i = 0 To 9
                         Try
-                            DataBlockSizeString += Chr(AllBytes(CurrentPosition + i))
+                            DataBlockNameString += Chr(AllBytes(CurrentPosition + i))
                         Catch ex As Exception
-                            DataBlockSizeString += " "
+                            DataBlockNameString += " "
                         End Try
                     Next
                     CurrentPosition += 10
@@ -495,14 +495,14 @@ Module Program
                 ' Offset, name, total size and checksum offset are added for every block except
                 ' fragments in short mode.
                 If Not ShortInformationFlag Or (ShortInformationFlag And DataBlockType <> 6) Then
-                    If Trim(DataBlockSizeString) = "" Then DataBlockSizeString = "-"
+                    If Trim(DataBlockNameString) = "" Then DataBlockNameString = "-"
                     ' A "-" marks a block with no checksum. The replace after the loop turns the
                     ' resulting line into a readable sentence.
                     If Trim(ChecksumByteOffsetString) = "" Then ChecksumByteOffsetString = "-"
                     If Language = "Greek" Then
-                        TapInformation += vbCrLf & "Offset: " & DecToHex(DataBlockStartPosition) & vbCrLf & "Όνομα: " & Trim(DataBlockSizeString) & vbCrLf & "Συνολικό μέγεθος: " & DecToHex(CurrentPosition - DataBlockStartPosition) & " (" & CurrentPosition - DataBlockStartPosition & ") bytes" & vbCrLf & "Checksum byte offset: " & ChecksumByteOffsetString & vbCrLf
+                        TapInformation += vbCrLf & "Offset: " & DecToHex(DataBlockStartPosition) & vbCrLf & "Όνομα: " & Trim(DataBlockNameString) & vbCrLf & "Συνολικό μέγεθος: " & DecToHex(CurrentPosition - DataBlockStartPosition) & " (" & CurrentPosition - DataBlockStartPosition & ") bytes" & vbCrLf & "Checksum byte offset: " & ChecksumByteOffsetString & vbCrLf
                     Else
-                        TapInformation += vbCrLf & "Offset: " & DecToHex(DataBlockStartPosition) & vbCrLf & "Name: " & Trim(DataBlockSizeString) & vbCrLf & "Total length: " & DecToHex(CurrentPosition - DataBlockStartPosition) & " (" & CurrentPosition - DataBlockStartPosition & ") bytes" & vbCrLf & "Checksum byte offset: " & ChecksumByteOffsetString & vbCrLf
+                        TapInformation += vbCrLf & "Offset: " & DecToHex(DataBlockStartPosition) & vbCrLf & "Name: " & Trim(DataBlockNameString) & vbCrLf & "Total length: " & DecToHex(CurrentPosition - DataBlockStartPosition) & " (" & CurrentPosition - DataBlockStartPosition & ") bytes" & vbCrLf & "Checksum byte offset: " & ChecksumByteOffsetString & vbCrLf
                     End If
                 End If
 
