@@ -294,7 +294,7 @@ Module Program
         Dim ChecksumValue As Integer
         Dim DataBlockStartPosition As Integer
         Dim TempTapInformation, DataBlockNameString, ChecksumByteOffsetString As String
-        Dim DataBlockType1 As Integer
+        Dim PreviousDataBlockType As Integer
         ' The previous pass's report is kept so that the display at the end can show it instead of
         ' this pass's text.
         Dim OldTapInformation = TapInformation
@@ -318,7 +318,7 @@ Module Program
             If CurrentPosition + DataBlockLength > AllBytes.Length Then IsTapValid = False : Exit While
             ' Keeps the previous block's kind so that a following data block can be labelled by
             ' the header before it.
-            DataBlockType1 = DataBlockType
+            PreviousDataBlockType = DataBlockType
             ' A block of 0 or 1 bytes has no room for both a flag and a checksum. It is skipped
             ' whole and marked with BlockLength 0 so that no checksum check is made.
             If DataBlockLength < 2 Then
@@ -447,7 +447,7 @@ Module Program
                                 TapInformation += "Custom data"
                             End If
                         End If
-                        Select Case DataBlockType1
+                        Select Case PreviousDataBlockType
                             Case 1
                                 If Language = "Greek" Then
                                     TapInformation += " (πρόγραμμα)"
