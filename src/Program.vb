@@ -289,7 +289,7 @@ Module Program
     ''' </summary>
     Public Sub CheckDataBlock(Optional ShowInformation As Boolean = False, Optional DoUpdate As Boolean = False)
 
-        Dim i, BlockStart, ChecksumByteValue, BlockLength, HeaderDataLength As Integer
+        Dim i, BlockStart, ChecksumByteValue, BlockLength As Integer
         Dim DataLength As Integer = 0
         Dim ChecksumValue As Integer
         Dim DataBlockStartPosition As Integer
@@ -368,8 +368,7 @@ Module Program
                     CurrentPosition += 10
                     ' Header data length, low byte first. It is kept in DataLength so that the
                     ' next data block can be labelled as a screen when it equals 6912.
-                    HeaderDataLength = AllBytes(CurrentPosition + 1) * 256 + AllBytes(CurrentPosition)
-                    DataLength = HeaderDataLength
+                    DataLength = AllBytes(CurrentPosition + 1) * 256 + AllBytes(CurrentPosition)
                     CurrentPosition += 2
                     ' The four further header bytes are skipped without being read.
                     CurrentPosition += 4
@@ -420,7 +419,7 @@ Module Program
                             TapInformation += "Alphanumeric data array header"
                         End If
                     Case 4
-                        If HeaderDataLength = 6912 Then
+                        If DataLength = 6912 Then
                             If Language = "Greek" Then
                                 TapInformation += "Header οθόνης"
                             Else
